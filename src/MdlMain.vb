@@ -153,23 +153,23 @@ Module MdlMain
                 End Try
             End If
 
-            ' If listing the subfolders fails, the files of that folder are skipped as well.
+            ' If listing the subfolders or the files fails, the folder is reported and skipped.
             Try
                 If lSubDir = True Then
                     For Each lDir As String In Directory.GetDirectories(lPath)
                         lLstPaths.Push(lDir)
                     Next
                 End If
+
+                If lFile.Length = 0 Then
+                    lLstFiles = Directory.GetFiles(lPath)
+                Else
+                    lLstFiles = Directory.GetFiles(lPath, lFile)
+                End If
             Catch ex As Exception
                 Console.WriteLine("Exception lors de l'accès à ""{0}"" : {1}", lPath, ex.Message)
                 Continue Do
             End Try
-
-            If lFile.Length = 0 Then
-                lLstFiles = Directory.GetFiles(lPath)
-            Else
-                lLstFiles = Directory.GetFiles(lPath, lFile)
-            End If
 
 
             For Each lFil As String In lLstFiles
@@ -177,7 +177,7 @@ Module MdlMain
                 ShowAttr(lFil)
                 Try
                     ' With no +/- switch both masks are zero, and files are only listed.
-                    If lOr <> lAnd Then
+                    If lOr <> 0 Or lAnd <> 0 Then
                         File.SetAttributes(lFil, (File.GetAttributes(lFil) Or lOr) And Not lAnd)
 
                         ' When +c and -c are both given, compression wins here, while the

@@ -24,9 +24,12 @@ Public Class NTInternalCompression
         If CompressionIsSupported(path.Substring(0, 3)) Then
             Dim handle As IntPtr
             Dim bytesReturned As Integer
+            Dim attributes As IO.FileAttributes = IO.File.GetAttributes(path)
 
             ' With share mode none, the open fails while another process holds the file open. The
-            ' prefix gives, for example, "\\.\C:\Data\a.txt".
+            ' prefix gives, for example, "\\.\C:\Data\a.txt". A read-only file refuses the write
+            ' access that the control code needs, so the flag is lifted until the handle is closed.
+            IO.File.SetAttributes(path, attributes And Not IO.FileAttributes.ReadOnly)
             handle = NativeMethods.CreateFile("\\.\" & path, _
                                               NativeMethods.GENERIC_ALL, _
                                               NativeMethods.FILE_SHARE_NONE, _
@@ -46,6 +49,7 @@ Public Class NTInternalCompression
                                            bytesReturned, _
                                            IntPtr.Zero)
             NativeMethods.CloseHandle(handle)
+            IO.File.SetAttributes(path, attributes)
         Else
             Return -2
         End If
@@ -61,13 +65,17 @@ Public Class NTInternalCompression
             If FileCompressionState(path) Then
                 Dim handle As IntPtr
                 Dim bytesReturned As Integer
+                Dim attributes As IO.FileAttributes = IO.File.GetAttributes(path)
 
+                ' As in CompressFile, read-only is lifted until the handle is closed. Backup
+                ' semantics let the path be a folder as well as a file.
+                IO.File.SetAttributes(path, attributes And Not IO.FileAttributes.ReadOnly)
                 handle = NativeMethods.CreateFile("\\.\" & path, _
                                                   NativeMethods.GENERIC_ALL, _
                                                   NativeMethods.FILE_SHARE_NONE, _
                                                   IntPtr.Zero, _
                                                   NativeMethods.OPEN_EXISTING, _
-                                                  NativeMethods.FILE_SHARE_NONE, _
+                                                  NativeMethods.FILE_FLAG_BACKUP_SEMANTICS, _
                                                   IntPtr.Zero)
                 bytesReturned = 0
                 NativeMethods.SetIoCompression(handle, _
@@ -78,6 +86,7 @@ Public Class NTInternalCompression
                                                bytesReturned, _
                                                IntPtr.Zero)
                 NativeMethods.CloseHandle(handle)
+                IO.File.SetAttributes(path, attributes)
             Else
                 Return -1
             End If
@@ -99,15 +108,18 @@ Public Class NTInternalCompression
             Dim bytesReturned As Integer
             Dim retVal As Short
 
+            ' The query needs read access only, so a read-only file opens too; backup semantics
+            ' let the path be a folder.
             handle = NativeMethods.CreateFile("\\.\" & path, _
-                                             NativeMethods.GENERIC_ALL, _
+                                             NativeMethods.FILE_READ_DATA, _
                                              NativeMethods.FILE_SHARE_NONE, _
                                              IntPtr.Zero, _
                                              NativeMethods.OPEN_EXISTING, _
-                                             NativeMethods.FILE_SHARE_NONE, _
+                                             NativeMethods.FILE_FLAG_BACKUP_SEMANTICS, _
                                              IntPtr.Zero)
 
-            retVal = -1
+            ' A failed query leaves 0, so a file that cannot be opened is not reported compressed.
+            retVal = 0
             bytesReturned = 0
             NativeMethods.GetIoCompression(handle, _
                                            NativeMethods.FSCTL_GET_COMPRESSION, _
@@ -133,8 +145,8 @@ Public Class NTInternalCompression
     ''' call that writes nothing reports no support.
     ''' </summary>
     Public Shared Function CompressionIsSupported(ByVal volume As String) As Boolean
-        Dim unusedVolumeName As New Text.StringBuilder
-        Dim systemName As New Text.StringBuilder
+        Dim unusedVolumeName As New Text.StringBuilder(128)
+        Dim systemName As New Text.StringBuilder(128)
         Dim UnusedFlags As Integer = 0
 
         UnsafeMethods.GetVolumeInformation(volume, unusedVolumeName, 128, Nothing, Nothing, UnusedFlags, systemName, 128)
@@ -201,6 +213,10 @@ Public Class NTInternalCompression
 
         If strFiles.Length > 0 Then
             For i = 0 To strFiles.Length - 1
+                Dim attributes As IO.FileAttributes = IO.File.GetAttributes(strFiles(i))
+
+                ' As in CompressFile, read-only is lifted until the handle is closed.
+                IO.File.SetAttributes(strFiles(i), attributes And Not IO.FileAttributes.ReadOnly)
                 handle = NativeMethods.CreateFile("\\.\" & strFiles(i), _
                                                   NativeMethods.GENERIC_ALL, _
                                                   NativeMethods.FILE_SHARE_NONE, _
@@ -217,6 +233,7 @@ Public Class NTInternalCompression
                                                bytesReturned, _
                                                IntPtr.Zero)
                 NativeMethods.CloseHandle(handle)
+                IO.File.SetAttributes(strFiles(i), attributes)
             Next
         End If
     End Sub

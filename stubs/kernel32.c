@@ -11,20 +11,29 @@
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
+#include <sys/stat.h>
 #include <sys/xattr.h>
 #include <unistd.h>
 
 #define INVALID_HANDLE_VALUE ((intptr_t)-1)
 #define FILE_FLAG_BACKUP_SEMANTICS 0x2000000u
+#define GENERIC_ALL 0x10000000u
+#define GENERIC_WRITE 0x40000000u
+#define FILE_WRITE_DATA 0x2u
 #define FSCTL_GET_COMPRESSION 0x9003Cu
 #define FSCTL_SET_COMPRESSION 0x9C040u
 #define FS_FILE_COMPRESSION 0x10
 #define STATE_NAME "user.compression"
 
-/* Opens the file, or the folder with FILE_FLAG_BACKUP_SEMANTICS; the handle is its descriptor. */
-intptr_t CreateFileA(const char *name, int access, unsigned share, void *security,
+/*
+ * Opens the file, or the folder with FILE_FLAG_BACKUP_SEMANTICS; the handle is its descriptor. As
+ * on Windows, a folder without that flag, and write access to a read-only file, are refused.
+ */
+intptr_t CreateFileA(const char *name, unsigned access, unsigned share, void *security,
                      unsigned disposition, unsigned flags, void *template_file)
 {
+    int writing = (access & (GENERIC_ALL | GENERIC_WRITE | FILE_WRITE_DATA)) != 0;
+    struct stat st;
     char *path;
     char *c;
     int fd;
@@ -37,10 +46,14 @@ intptr_t CreateFileA(const char *name, int access, unsigned share, void *securit
     for (c = path; *c; c++)
         if (*c == '\\')
             *c = '/';
-    if (flags & FILE_FLAG_BACKUP_SEMANTICS)
-        fd = open(path, O_RDONLY);
-    else
-        fd = open(path, O_RDWR);
+    if (stat(path, &st) != 0)
+        fd = -1;
+    else if (S_ISDIR(st.st_mode) ? !(flags & FILE_FLAG_BACKUP_SEMANTICS)
+                                 : writing && !(st.st_mode & S_IWUSR)) {
+        errno = EACCES;
+        fd = -1;
+    } else
+        fd = open(path, writing && !S_ISDIR(st.st_mode) ? O_RDWR : O_RDONLY);
     free(path);
     if (fd < 0)
         return INVALID_HANDLE_VALUE;

@@ -95,6 +95,8 @@ Public Class AttribTests
 
     <Fact>
     Public Sub MissingFolderIsReportedAndTheRunEnds()
+        Assert.Contains("Exception lors de l'accès à """, Run("nope\*.txt"))
+
         Dim lOut As String = Run("/S", "nope\*.txt")
         Assert.Contains("Exception lors de l'accès à """, lOut)
         Assert.DoesNotContain("Exception lors de la modification", lOut)
@@ -131,5 +133,25 @@ Public Class AttribTests
 
         Assert.DoesNotContain("Exception", Run("+C", "/D", ".\sub"))
         Assert.True(NTInternalCompression.FileCompressionState(Full(Path.Combine("sub", "c.txt"))))
+        Assert.True(NTInternalCompression.FileCompressionState(Full("sub")))
+
+        Run("-C", "/D", ".\sub")
+        Assert.False(NTInternalCompression.FileCompressionState(Full("sub")))
+    End Sub
+
+    <Fact>
+    Public Sub ReadOnlyFilesAreCompressedAndUncompressedAndStayReadOnly()
+        Run("+R", "+C", "a.txt")
+        Assert.True(NTInternalCompression.FileCompressionState(Full("a.txt")))
+
+        Run("-C", "a.txt")
+        Assert.False(NTInternalCompression.FileCompressionState(Full("a.txt")))
+        Assert.True(IsReadOnly("a.txt"))
+
+        ' /D compresses every file of the folder, b.log too, although the pattern leaves it out.
+        Run("+R", "b.log")
+        Run("+C", "/D", "*.txt")
+        Assert.True(NTInternalCompression.FileCompressionState(Full("b.log")))
+        Assert.True(IsReadOnly("b.log"))
     End Sub
 End Class
