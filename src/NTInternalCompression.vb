@@ -146,11 +146,11 @@ Public Class NTInternalCompression
     ''' </summary>
     Public Shared Function CompressionIsSupported(ByVal volume As String) As Boolean
         Dim unusedVolumeName As New Text.StringBuilder(128)
-        Dim systemName As New Text.StringBuilder(128)
-        Dim UnusedFlags As Integer = 0
+        Dim fileSystemName As New Text.StringBuilder(128)
+        Dim fileSystemFlags As Integer = 0
 
-        UnsafeMethods.GetVolumeInformation(volume, unusedVolumeName, 128, Nothing, Nothing, UnusedFlags, systemName, 128)
-        If (UnusedFlags And UnsafeMethods.FS_FILE_COMPRESSION) Then Return True Else Return False
+        UnsafeMethods.GetVolumeInformation(volume, unusedVolumeName, 128, Nothing, Nothing, fileSystemFlags, fileSystemName, 128)
+        If (fileSystemFlags And UnsafeMethods.FS_FILE_COMPRESSION) Then Return True Else Return False
 
     End Function
 
@@ -166,7 +166,7 @@ Public Class NTInternalCompression
         Dim strFiles() As String
         Dim handle As IntPtr
         Dim bytesReturned As Integer
-        Dim key As String
+        Dim subfolder As String
         Dim i As Integer
 
         ' FILE_FLAG_BACKUP_SEMANTICS is required for CreateFile to open a directory handle.
@@ -189,8 +189,8 @@ Public Class NTInternalCompression
         NativeMethods.CloseHandle(handle)
 
         ' Convert.ToInt32 maps False to 0 (TopDirectoryOnly) and True to 1 (AllDirectories).
-        For Each key In System.IO.Directory.GetDirectories(path, "*", Convert.ToInt32(recursive))
-            handle = NativeMethods.CreateFile("\\.\" & key, _
+        For Each subfolder In System.IO.Directory.GetDirectories(path, "*", Convert.ToInt32(recursive))
+            handle = NativeMethods.CreateFile("\\.\" & subfolder, _
                                              NativeMethods.GENERIC_ALL, _
                                              NativeMethods.FILE_SHARE_NONE, _
                                              IntPtr.Zero, _
