@@ -198,19 +198,18 @@ Module MdlMain
     End Sub
     Private Sub ShowAttr(ByVal pFileName As String)
         Dim lAttr As FileAttributes
-        Dim lString As String = ""
+        Dim lLetters As String = ""
 
-        lString = ""
         lAttr = File.GetAttributes(pFileName)
 
-        If (lAttr And FileAttributes.Archive) > 0 Then lString &= "A" Else lString &= " "
-        If (lAttr And FileAttributes.ReadOnly) > 0 Then lString &= "R" Else lString &= " "
-        If (lAttr And FileAttributes.Hidden) > 0 Then lString &= "H" Else lString &= " "
-        If (lAttr And FileAttributes.System) > 0 Then lString &= "S" Else lString &= " "
-        If (lAttr And FileAttributes.Encrypted) > 0 Then lString &= "E" Else lString &= " "
-        If (lAttr And FileAttributes.NotContentIndexed) > 0 Then lString &= " " Else lString &= "I"
-        If (lAttr And FileAttributes.Compressed) > 0 Then lString &= "C" Else lString &= " "
-        Console.WriteLine("{0} {1}", lString, pFileName)
+        If (lAttr And FileAttributes.Archive) > 0 Then lLetters &= "A" Else lLetters &= " "
+        If (lAttr And FileAttributes.ReadOnly) > 0 Then lLetters &= "R" Else lLetters &= " "
+        If (lAttr And FileAttributes.Hidden) > 0 Then lLetters &= "H" Else lLetters &= " "
+        If (lAttr And FileAttributes.System) > 0 Then lLetters &= "S" Else lLetters &= " "
+        If (lAttr And FileAttributes.Encrypted) > 0 Then lLetters &= "E" Else lLetters &= " "
+        If (lAttr And FileAttributes.NotContentIndexed) > 0 Then lLetters &= " " Else lLetters &= "I"
+        If (lAttr And FileAttributes.Compressed) > 0 Then lLetters &= "C" Else lLetters &= " "
+        Console.WriteLine("{0} {1}", lLetters, pFileName)
     End Sub
 
 End Module
